@@ -74,7 +74,7 @@ Class WinR_Manager
 			strLnkPath = ""
 			Do
 				strLnkName = InputBox("请输入'" & Path.GetFileName(strTargetPath) & "'的快捷方式名称(用于运行命令):", _
-										Default:=strLnkName)
+										DefaultResponse:=strLnkName)
 				' Shortcuts are saved beside the running executable, which is the folder added to
 				' PATH when launched through Send To.
 				strLnkPath = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), strLnkName & ".lnk")
