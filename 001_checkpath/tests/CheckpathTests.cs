@@ -16,18 +16,13 @@ namespace checkpath.Tests
 			Directory.Delete(work, true);
 		}
 
+		// A shortcut is made in the WScript.Shell stand-in's format: its target path as plain text.
 		private string MakeFile(string relativePath, string text = "")
 		{
 			string full = Path.Combine(work, relativePath);
 			Directory.CreateDirectory(Path.GetDirectoryName(full));
 			File.WriteAllText(full, text);
 			return full;
-		}
-
-		// A shortcut in the WScript.Shell stand-in's format: its target path as plain text.
-		private string MakeShortcut(string relativePath, string target)
-		{
-			return MakeFile(relativePath, target);
 		}
 
 		private (int exitCode, string output, string reports) Run(string pathList, string pathExt, params string[] args)
@@ -112,8 +107,8 @@ namespace checkpath.Tests
 		public void Shortcut_ShowsTargetWithArrow_AndMarksAMissingTarget()
 		{
 			string target = MakeFile("t/real.exe");
-			string link = MakeShortcut("a/tool.lnk", target);
-			string gone = MakeShortcut("b/tool.lnk", Path.Combine(work, "t", "gone.exe"));
+			string link = MakeFile("a/tool.lnk", target);
+			string gone = MakeFile("b/tool.lnk", Path.Combine(work, "t", "gone.exe"));
 
 			var (exitCode, output, _) = Run("a;b", ".lnk", "tool");
 
@@ -126,7 +121,7 @@ namespace checkpath.Tests
 		{
 			string file = MakeFile("a/tool.exe");
 			MakeFile("t/real.exe");
-			MakeShortcut("b/go.lnk", Path.Combine(work, "t", "real.exe"));
+			MakeFile("b/go.lnk", Path.Combine(work, "t", "real.exe"));
 
 			var (exitCode, output, reports) = Run("a", ".exe", "/D", "tool");
 			Assert.Equal(0, exitCode);
@@ -143,8 +138,8 @@ namespace checkpath.Tests
 		public void Properties_OpenOnTheShortcut_OrWithTargetOptionOnAnExistingTarget()
 		{
 			string target = MakeFile("t/real.exe");
-			string link = MakeShortcut("a/go.lnk", target);
-			string broken = MakeShortcut("a/broken.lnk", Path.Combine(work, "t", "gone.exe"));
+			string link = MakeFile("a/go.lnk", target);
+			string broken = MakeFile("a/broken.lnk", Path.Combine(work, "t", "gone.exe"));
 
 			var (exitCode, output, reports) = Run("a", ".lnk", "/P", "go");
 			Assert.Equal(0, exitCode);
