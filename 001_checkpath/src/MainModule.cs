@@ -281,7 +281,7 @@ namespace checkpath
 			// code.
 			if(ShellExecuteEx(ref objShellInfo) == 0)
 			{
-                Console.WriteLine("failed(" + Conversions.ToString(GetLastError()) + ")!");
+                Console.WriteLine("failed(" + Conversions.ToString(Marshal.GetLastWin32Error()) + ")!");
             }
             else
             {
