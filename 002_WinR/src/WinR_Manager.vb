@@ -34,7 +34,11 @@ Class WinR_Manager
 				.Verb = "runas",
 				.Arguments = "-install"
 			}
-			Dim pp As Process = Process.Start(ps)
+			' Declining the elevation prompt cancels the start (ERROR_CANCELLED), and nothing is installed.
+			Try
+				Dim pp As Process = Process.Start(ps)
+			Catch ex As System.ComponentModel.Win32Exception When ex.NativeErrorCode = 1223
+			End Try
 			Exit Sub
 		End If
 
@@ -113,11 +117,16 @@ Class WinR_Manager
 	''' <summary>添加到系统环境变量</summary>
 	Public Sub AddToSystemEnvironment()
 		Dim c As String = InstallDir & ";"
-		Dim p As String = Environment.GetEnvironmentVariable("PATH", EnvironmentVariableTarget.Machine)
+		' PATH is read as stored, unexpanded, so that references such as %SystemRoot% stay in it.
+		Const EnvironmentKey As String = "SYSTEM\CurrentControlSet\Control\Session Manager\Environment"
+		Dim p As String = My.Computer.Registry.LocalMachine.CreateSubKey(EnvironmentKey, False).GetValue("PATH", "", Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames)
 		' Matching "dir;" means an existing entry that lacks a trailing semicolon is not detected.
 		' Prepending the entry puts the install folder first in the search order.
 		If InStr(1, p, c, CompareMethod.Text) = 0 Then
-			Environment.SetEnvironmentVariable("PATH", c & p, EnvironmentVariableTarget.Machine)
+			' Setting the variable tells running programs such as Explorer; the stored value then
+			' gets its references back.
+			Environment.SetEnvironmentVariable("PATH", Environment.ExpandEnvironmentVariables(c & p), EnvironmentVariableTarget.Machine)
+			My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\" & EnvironmentKey, "PATH", c & p, Microsoft.Win32.RegistryValueKind.ExpandString)
 		End If
 		Dim s As String = ";.LNK"
 		Dim pg As String = Environment.GetEnvironmentVariable("PATHEXT", EnvironmentVariableTarget.Machine)

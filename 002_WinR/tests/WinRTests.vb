@@ -94,7 +94,12 @@ Public Class WinRTests
 		Dim folder As String = Path.Combine(work, "commands")
 		Dim installed As String = Path.Combine(folder, "D:\L\自定义Win+R命令.EXE")
 		Dim sendTo As String = Path.Combine(Environment.CurrentDirectory, "D:\L\自定义Win+R命令.lnk")
+		' Mono keeps the machine's environment key in its own registry, where WinR stores PATH.
+		Dim machine As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Control\Session Manager\Environment")
+		Dim machinePath As Object = machine.GetValue("PATH", Nothing, Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames)
 		Try
+			Environment.SetEnvironmentVariable("SystemRoot", "C:\Windows")
+			machine.SetValue("PATH", "%SystemRoot%\system32;", Microsoft.Win32.RegistryValueKind.ExpandString)
 			Assert.Equal({"input: "}, RunAnswering({"-install"}, CType(Nothing, String)))
 			Assert.Equal({"input: "}, RunAnswering({"-install"}, ""))
 			Assert.False(Directory.Exists(folder))
@@ -105,8 +110,16 @@ Public Class WinRTests
 			Assert.Equal(File.ReadAllBytes(Application.ExecutablePath), File.ReadAllBytes(installed))
 			Assert.Equal(folder, TargetOf(Path.Combine(folder, "commands.lnk")))
 			Assert.Equal(installed, TargetOf(sendTo))
+			' The folder comes first, and the reference in PATH stays unexpanded.
+			Assert.Equal(folder & ";%SystemRoot%\system32;", machine.GetValue("PATH", "", Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames))
+			Assert.Equal(Microsoft.Win32.RegistryValueKind.ExpandString, machine.GetValueKind("PATH"))
 		Finally
 			File.Delete(sendTo)
+			If machinePath Is Nothing Then
+				machine.DeleteValue("PATH", False)
+			Else
+				machine.SetValue("PATH", machinePath, Microsoft.Win32.RegistryValueKind.ExpandString)
+			End If
 		End Try
 	End Sub
 
