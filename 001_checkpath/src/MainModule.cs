@@ -41,7 +41,7 @@ namespace checkpath
 		public static extern int GetLastError();
 		#endregion
 
-		#region "Module variant"
+		#region "Module variables"
 		static object objWsShell;
 
 		//更正shortcut的targetpath，传递targetpath给处理函数
@@ -112,17 +112,17 @@ namespace checkpath
                         {
                             foreach (var extItem in pathExtPart)
                             {
-                                string stri = System.IO.Path.GetFullPath(System.IO.Path.Combine(iPath, strTargetPath + extItem));
-                                if (System.IO.File.Exists(stri))
+                                string strFilePath = System.IO.Path.GetFullPath(System.IO.Path.Combine(iPath, strTargetPath + extItem));
+                                if (System.IO.File.Exists(strFilePath))
                                 {
                                     // Windows paths ignore case, so matches are compared in lower
                                     // case; the same file reached through two PATH entries is
                                     // printed and handled only once.
-                                    string stri2 = Strings.LCase(stri);
-                                    if (!col.Contains(stri2))
+                                    string strLowerPath = Strings.LCase(strFilePath);
+                                    if (!col.Contains(strLowerPath))
                                     {
-                                        Deal(stri);
-                                        col.Add(stri2);
+                                        HandleMatch(strFilePath);
+                                        col.Add(strLowerPath);
                                     }
                                     // Set even for a duplicate, because finding the file again
                                     // still counts as found.
@@ -140,14 +140,14 @@ namespace checkpath
                         if (iPath != "")
                         {
                             {
-                                string stri = System.IO.Path.GetFullPath(System.IO.Path.Combine(iPath, strTargetPath));
-                                if (System.IO.File.Exists(stri))
+                                string strFilePath = System.IO.Path.GetFullPath(System.IO.Path.Combine(iPath, strTargetPath));
+                                if (System.IO.File.Exists(strFilePath))
                                 {
-                                    string stri2 = Strings.LCase(stri);
-                                    if (!col.Contains(stri2))
+                                    string strLowerPath = Strings.LCase(strFilePath);
+                                    if (!col.Contains(strLowerPath))
                                     {
-                                        Deal(stri);
-                                        col.Add(stri2);
+                                        HandleMatch(strFilePath);
+                                        col.Add(strLowerPath);
                                     }
                                     blnFound = true;
                                 }
@@ -186,7 +186,7 @@ namespace checkpath
 		/// Prints one match and, per the /D and /P options, opens its folder or properties dialog;
 		/// with /T, a shortcut whose target exists is acted on through its target.
 		/// </summary>
-		private static void Deal(string strTargetPath)
+		private static void HandleMatch(string strTargetPath)
 		{
             Console.Write(strTargetPath);
             string strCurrPath = null;
