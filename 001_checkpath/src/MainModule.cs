@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Collections.Generic;
-using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
@@ -198,19 +197,10 @@ namespace checkpath
 				// later matches.
 				if (objWsShell == null)
 				{
-					objWsShell = RuntimeHelpers.GetObjectValue(Interaction.CreateObject("wscript.shell", ""));
+					objWsShell = Interaction.CreateObject("wscript.shell");
 				}
 
-				object[] arrArgs = new object[] {strTargetPath};
-				// Marks the argument as by-reference so that a value written back by the call
-				// replaces strTargetPath.
-				bool[] arrCopyBack = new bool[] { true };
-				object createShortcut = NewLateBinding.LateGet(objWsShell, null, "createshortcut", arrArgs, null, null, arrCopyBack);
-				if (arrCopyBack[0])
-				{
-					strTargetPath = (string)Conversions.ChangeType(RuntimeHelpers.GetObjectValue(arrArgs[0]), typeof(string));
-				}
-				object objShortcut = RuntimeHelpers.GetObjectValue(createShortcut);
+				object objShortcut = NewLateBinding.LateGet(objWsShell, null, "createshortcut", new object[] {strTargetPath}, null, null, null);
 
 				// The target path is read through late binding on each use; when it names neither
 				// an existing file nor folder, the shortcut is printed with " *> " and strCurrPath
@@ -218,11 +208,11 @@ namespace checkpath
 				if(File.Exists(Conversions.ToString(NewLateBinding.LateGet(objShortcut, null, "targetpath", new object[0], null, null, null))) | Directory.Exists(Conversions.ToString(NewLateBinding.LateGet(objShortcut, null, "targetpath", new object[0], null, null, null))))
 				{
                     strCurrPath = Conversions.ToString(NewLateBinding.LateGet(objShortcut, null, "targetpath", new object[0], null, null, null));
-					Console.WriteLine(Operators.ConcatenateObject(" -> ", NewLateBinding.LateGet(objShortcut, null, "targetpath", new object[0], null, null, null)));
+					Console.WriteLine(" -> " + NewLateBinding.LateGet(objShortcut, null, "targetpath", new object[0], null, null, null));
 				}
 				else
 				{
-					Console.WriteLine(Operators.ConcatenateObject(" *> ", NewLateBinding.LateGet(objShortcut, null, "targetpath", new object[0], null, null, null)));
+					Console.WriteLine(" *> " + NewLateBinding.LateGet(objShortcut, null, "targetpath", new object[0], null, null, null));
 				}
 			}
 			else
@@ -261,7 +251,7 @@ namespace checkpath
 		{
 			// Explorer opens the parent folder with the file selected; the path is quoted so
 			// spaces survive. "success!" is printed without checking the result.
-			Interaction.Shell("explorer.exe /e, /select, \"" + strFilePath + "\"", AppWinStyle.NormalFocus, false, -1);
+			Interaction.Shell("explorer.exe /e, /select, \"" + strFilePath + "\"", AppWinStyle.NormalFocus);
             Console.WriteLine("success!");
         }
 
@@ -270,7 +260,7 @@ namespace checkpath
 			SHELLEXECUTEINFO objShellInfo = new SHELLEXECUTEINFO();
 			// cbSize must hold the marshalled size of the structure, or ShellExecuteEx rejects the
 			// call.
-			objShellInfo.cbSize = Marshal.SizeOf((object)objShellInfo);
+			objShellInfo.cbSize = Marshal.SizeOf(objShellInfo);
 			// This flag lets the "properties" verb be run through the shell's context menu for the
 			// file.
 			objShellInfo.fMask = SEE_MASK_INVOKEIDLIST;
