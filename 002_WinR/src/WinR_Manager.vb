@@ -36,7 +36,7 @@ Class WinR_Manager
 			}
 			' Declining the elevation prompt cancels the start (ERROR_CANCELLED), and nothing is installed.
 			Try
-				Dim pp As Process = Process.Start(ps)
+				Process.Start(ps)
 			Catch ex As System.ComponentModel.Win32Exception When ex.NativeErrorCode = 1223
 			End Try
 			Exit Sub
